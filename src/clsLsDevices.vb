@@ -58,15 +58,16 @@ Public Class clsLsDevices
 
     Protected Sub New()
         lsDevices_ = New List(Of clsLsDevice)
-        deleteILoadWatcher_ = New ManagementEventWatcher()
-        addILoadWatcher_ = New ManagementEventWatcher()
-        deleteFtidWatcher_ = New ManagementEventWatcher()
-        addFtidWatcher_ = New ManagementEventWatcher()
+        deleteILoadWatcher_ = New ManagementEventWatcher("SELECT * FROM __InstanceDeletionEvent WITHIN 2 WHERE TargetInstance ISA 'Win32_SerialPort'")
+        addILoadWatcher_ = New ManagementEventWatcher("SELECT * FROM __InstanceCreationEvent WITHIN 2 WHERE TargetInstance ISA 'Win32_SerialPort'")
+        deleteFtidWatcher_ = New ManagementEventWatcher("SELECT * FROM __InstanceDeletionEvent WITHIN 2 WHERE TargetInstance ISA 'Win32_PnPEntity'")
+        addFtidWatcher_ = New ManagementEventWatcher("SELECT * FROM __InstanceCreationEvent WITHIN 2 WHERE TargetInstance ISA 'Win32_PnPEntity'")
         'Initialize fields
         iLoadVidPid_ = My.Settings.iLoadVidPid
         ftdiVidPid_ = My.Settings.ftdiVidPid
         ds2500VidPid_ = My.Settings.ds2500VidPid
         RefreshPortList()
+        For Each watcher In {deleteILoadWatcher_, addILoadWatcher_, deleteFtidWatcher_, addFtidWatcher_} : watcher.Start() : Next
     End Sub
 
     Public Sub RefreshPortList()
@@ -453,7 +454,7 @@ Public Class clsLsDevices
     End Sub
 
     Public Sub DestroyWatchers()
-
+        For Each watcher In {deleteILoadWatcher_, addILoadWatcher_, deleteFtidWatcher_, addFtidWatcher_} : watcher.Stop() : Next
     End Sub
 
 #Region "IList Methods"
