@@ -1,12 +1,13 @@
 Option Compare Text
 
 Imports System.Management
+Imports System.IO.Ports
 
 
 Public Class clsLsDs3000
   Inherits clsLsDevice
 
-  Private WithEvents thisPort As System.IO.Ports.SerialPort = Nothing
+  Private WithEvents thisPort As SerialPort = Nothing
   Private serialNo_ As String
   Private partNo_ As String
   Private readingsToAverage_ As Short
@@ -148,7 +149,7 @@ Public Class clsLsDs3000
 
   Private Function CreateThisPort() As Boolean
     Try
-      thisPort = New System.IO.Ports.SerialPort(PortName, BaudRate, _
+      thisPort = New SerialPort(PortName, BaudRate, _
         System.IO.Ports.Parity.None, 8, System.IO.Ports.StopBits.One)
       thisPort.Handshake = System.IO.Ports.Handshake.None
       thisPort.ReadBufferSize = 128000         '128kb, not 4kb

@@ -782,10 +782,10 @@ Public Class clsLsFcm
                 .Write("SS0" & vbCr)
                 s1 = thisPort.ReadTo(vbCr).Trim
                 thisPort.DiscardInBuffer()
-                serialNo_ = s1
+                partNo_ = s1
                 ' The new value is returned only if the read-back matches; otherwise the result is
                 ' an empty string.
-                If serialNo_ = newValue Then BurnPartNo = serialNo_
+                If partNo_ = newValue Then BurnPartNo = partNo_
             End With
 
         Catch ex As Exception

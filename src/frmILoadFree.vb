@@ -3,6 +3,8 @@ Option Explicit On
 Option Infer Off 
 Option Strict On
 
+Imports System.IO.Ports
+
 ''' <summary>
 ''' Single-channel view bound to the first iLoad device in gLsDevices_. It shares its layout with
 ''' frmFcmFree, but taring here depends on whether measurement is running.
@@ -171,7 +173,7 @@ Public Class frmILoadFree
         Dim chNo As UInt16
         For chNo = 0 To CType(CHANNEL_COUNT - 1, UInt16)
             If Not _channel(chNo).sensor Is Nothing Then
-                If Array.IndexOf(IO.Ports.SerialPort.GetPortNames, _channel(chNo).sensor.PortName) >= 0 Then
+                If Array.IndexOf(SerialPort.GetPortNames, _channel(chNo).sensor.PortName) >= 0 Then
                     ShowStatusMessage("Closing " & _channel(chNo).sensor.PortName & ". Please wait...")
                     Try
                         _channel(chNo).sensor.Dispose()

@@ -1,0 +1,80 @@
+' Stand-in for what Windows does for a serial port and Mono on Linux does not: raising its
+' DataReceived event. The launcher runs LoadVUE (Sub Main of ModuleLvMain) and, on a thread of
+' its own, raises DataReceived for the ports of the devices in clsLsDevices' list. Tests hand
+' DataReceivedPump the devices they make themselves.
+Imports System.IO.Ports
+Imports System.Reflection
+Imports System.Threading
+Imports System.Collections.Concurrent
+
+Module Launcher
+    <STAThread>
+    Sub Main()
+        DataReceivedPump.Start(Function() ModuleLvMain.gLsDevices_)
+        ModuleLvMain.Main()
+    End Sub
+End Module
+
+''' <summary>
+''' Raises a device's DataReceived as Windows does: when bytes have come in that bring the port's
+''' BytesToRead to its ReceivedBytesThreshold, one call at a time per port, on a thread other than
+''' the UI's. Mono's SerialPort has the event's raiser, internal OnDataReceived, but never calls it;
+''' the threshold is that of the program's SerialPort stand-in.
+''' </summary>
+Public Module DataReceivedPump
+    Private ReadOnly onDataReceived_ As MethodInfo = GetType(SerialPort).GetMethod("OnDataReceived", BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {GetType(SerialDataReceivedEventArgs)}, Nothing)
+    Private ReadOnly eventArgs_ As Object = Activator.CreateInstance(GetType(SerialDataReceivedEventArgs), BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, New Object() {SerialData.Chars}, Nothing)
+
+    ' Bytes each port held when its handler last returned.
+    Private ReadOnly left_ As New ConcurrentDictionary(Of LoadVUE.SerialPort, Integer)
+
+    ''' <summary>
+    ''' Starts a thread that, every 5 ms, raises DataReceived for each device that devices() gives.
+    ''' </summary>
+    Public Sub Start(ByVal devices As Func(Of IEnumerable))
+        Dim pump As New Thread(
+            Sub()
+                Do
+                    Dim list As IEnumerable = devices()
+                    ' A copy, for the device watchers change the list.
+                    If list IsNot Nothing Then Array.ForEach(list.Cast(Of Object).ToArray, AddressOf RaiseDataReceived)
+                    Thread.Sleep(5)
+                Loop
+            End Sub)
+        pump.IsBackground = True
+        pump.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Raises DataReceived of the device's port (its thisPort) if new bytes have reached the
+    ''' threshold since its handler last returned.
+    ''' </summary>
+    Public Sub RaiseDataReceived(ByVal device As Object)
+        Dim port As LoadVUE.SerialPort = PortOf(device)
+        If port Is Nothing Then Return
+        SyncLock port
+            Try
+                If Not port.IsOpen Then Return
+                Dim count As Integer = port.BytesToRead
+                Dim left As Integer = Math.Min(left_.GetOrAdd(port, 0), count)
+                If count >= port.ReceivedBytesThreshold AndAlso count > left Then
+                    onDataReceived_.Invoke(port, New Object() {eventArgs_})
+                    left = If(port.IsOpen, port.BytesToRead, 0)
+                End If
+                left_(port) = left
+            Catch ex As Exception
+                ' A port closed meanwhile, or a handler's error, which Windows would not pass on either.
+            End Try
+        End SyncLock
+    End Sub
+
+    Private Function PortOf(ByVal device As Object) As LoadVUE.SerialPort
+        Dim t As Type = device.GetType
+        Do While t IsNot Nothing
+            Dim p As PropertyInfo = t.GetProperty("thisPort", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly)
+            If p IsNot Nothing Then Return CType(p.GetValue(device), LoadVUE.SerialPort)
+            t = t.BaseType
+        Loop
+        Return Nothing
+    End Function
+End Module
