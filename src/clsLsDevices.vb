@@ -366,7 +366,7 @@ Public Class clsLsDevices
                 If pd.Name = "PNPDeviceID" AndAlso pd.Value.ToString.Contains(iLoadVidPid_) Then
                     portName = mBase.Properties("DeviceId").Value
                     If portName Like "COM#*" Then
-                        For Each lsDevice As clsLsUsbSensor In lsDevices_
+                        For Each lsDevice As clsLsDevice In lsDevices_
                             If lsDevice.PortName = portName Then
                                 'Delete the port from the list of available serial ports
                                 lsDevices_.Remove(lsDevice)

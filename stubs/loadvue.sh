@@ -17,7 +17,7 @@ for spec in "$@"; do
   devices+=($!)
 done
 until [ "$(cat DeviceTable.txt 2>/dev/null | wc -l)" -ge $# ]; do sleep 0.2; done
-if [ -n "$DISPLAY" ] && ! pgrep -x openbox > /dev/null; then openbox & wm=$!; fi
+if [ -n "$DISPLAY" ]; then openbox & wm=$!; fi
 mono --config mono-serial.config "$bin/LoadVUE.Launcher.exe"
 status=$?
 kill "${devices[@]}" $wm 2>/dev/null

@@ -35,9 +35,12 @@ Public Module DataReceivedPump
         Dim pump As New Thread(
             Sub()
                 Do
-                    Dim list As IEnumerable = devices()
-                    ' A copy, for the device watchers change the list.
-                    If list IsNot Nothing Then Array.ForEach(list.Cast(Of Object).ToArray, AddressOf RaiseDataReceived)
+                    Try
+                        ' A copy, for the device watchers change the list; a copy that a change
+                        ' breaks is made again next time.
+                        Array.ForEach(If(devices(), {}).Cast(Of Object).ToArray, AddressOf RaiseDataReceived)
+                    Catch ex As InvalidOperationException
+                    End Try
                     Thread.Sleep(5)
                 Loop
             End Sub)
