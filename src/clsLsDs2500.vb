@@ -152,6 +152,12 @@ Public Class clsLsDs2500
                     thisPort.ReceivedBytesThreshold = 1
                     thisPort.Write("SST" & vbCr)
 
+                Case ENUM_QUERY_TYPE.counts
+                    FlushThisPort()
+                    queryType_ = qType
+                    thisPort.ReceivedBytesThreshold = 1
+                    thisPort.Write("R" & vbCr)
+
                 Case ENUM_QUERY_TYPE.hardwareTare, ENUM_QUERY_TYPE.tareWhileReading
                     dataPacket_.peak = -1000000
                     dataPacket_.low = 1000000

@@ -3,7 +3,7 @@
 # folder, which holds the stand-in devices' ports and device table. Give it an X display (the
 # README runs it under xvfb-run); it starts openbox there, for Windows Forms' Activated.
 root=$(cd "$(dirname "$0")/.." && pwd)
-dotnet build "$root/tests/LoadVUE.Tests" -nologo -v q || exit 1
+dotnet build "$root/tests/LoadVUE.Tests" -nologo -v q -clp:ErrorsOnly || exit 1
 cd "$root/tests/LoadVUE.Tests/bin/Debug/net48" || exit 1
 rm -f DeviceTable.txt LoadVUE.ini
 bash "$root/stubs/mono-serial.sh" > mono-serial.config
