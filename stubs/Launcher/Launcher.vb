@@ -25,8 +25,8 @@ Public Module DataReceivedPump
     Private ReadOnly onDataReceived_ As MethodInfo = GetType(SerialPort).GetMethod("OnDataReceived", BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {GetType(SerialDataReceivedEventArgs)}, Nothing)
     Private ReadOnly eventArgs_ As Object = Activator.CreateInstance(GetType(SerialDataReceivedEventArgs), BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, New Object() {SerialData.Chars}, Nothing)
 
-    ' Bytes each port held when its handler last returned.
-    Private ReadOnly left_ As New ConcurrentDictionary(Of LoadVUE.SerialPort, Integer)
+    ' The bytes a port held when its handler last returned having read none of them, or -1.
+    Private ReadOnly unread_ As New ConcurrentDictionary(Of LoadVUE.SerialPort, Integer)
 
     ''' <summary>
     ''' Starts a thread that, every 5 ms, raises DataReceived for each device that devices() gives.
@@ -49,8 +49,8 @@ Public Module DataReceivedPump
     End Sub
 
     ''' <summary>
-    ''' Raises DataReceived of the device's port (its thisPort) if new bytes have reached the
-    ''' threshold since its handler last returned.
+    ''' Raises DataReceived of the device's port (its thisPort) if its bytes reach the threshold,
+    ''' unless its handler has just left them all unread.
     ''' </summary>
     Public Sub RaiseDataReceived(ByVal device As Object)
         Dim port As LoadVUE.SerialPort = PortOf(device)
@@ -59,12 +59,14 @@ Public Module DataReceivedPump
             Try
                 If Not port.IsOpen Then Return
                 Dim count As Integer = port.BytesToRead
-                Dim left As Integer = Math.Min(left_.GetOrAdd(port, 0), count)
-                If count >= port.ReceivedBytesThreshold AndAlso count > left Then
+                ' Bytes left unread count as new once something has read any of them.
+                If count < unread_.GetOrAdd(port, -1) Then unread_(port) = -1
+                If count >= port.ReceivedBytesThreshold AndAlso count <> unread_(port) Then
                     onDataReceived_.Invoke(port, New Object() {eventArgs_})
-                    left = If(port.IsOpen, port.BytesToRead, 0)
+                    ' A handler that read nothing is called again only when more bytes come.
+                    Dim left As Integer = If(port.IsOpen, port.BytesToRead, 0)
+                    unread_(port) = If(left = count, left, -1)
                 End If
-                left_(port) = left
             Catch ex As Exception
                 ' A port closed meanwhile, or a handler's error, which Windows would not pass on either.
             End Try

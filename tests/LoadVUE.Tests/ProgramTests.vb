@@ -20,7 +20,7 @@ Public Class ProgramTests
                 Dim form As frmILoadFree = CType(WaitForm("frmILoadFree"), frmILoadFree)
                 Assert.NotNull(form)
                 Assert.Contains("COM3 9600", scans)
-                Assert.Equal("COM3", OnUi(form, Function() form.portName0.Text))
+                Assert.True(Until(Function() OnUi(form, Function() form.portName0.Text) = "COM3"))
                 Assert.Equal("9600", OnUi(form, Function() form.portName0.ToolTipText))
                 Dim sensor As clsLsUsbSensor = CType(ModuleLvMain.gLsDevices_.Find("COM3"), clsLsUsbSensor)
 
@@ -57,8 +57,8 @@ Public Class ProgramTests
             Dim program As Thread = StartProgram()
             Dim form As frmFcmFree = CType(WaitForm("frmFcmFree"), frmFcmFree)
             Assert.NotNull(form)
+            Assert.True(Until(Function() OnUi(form, Function() form.portName0.Text) = "COM4"))
             Assert.Equal("LoadVUE (DI-1000)", OnUi(form, Function() form.Text))
-            Assert.Equal("COM4", OnUi(form, Function() form.portName0.Text))
 
             OnUi(form, Sub() form.cmdStart.PerformClick())
             Assert.True(Until(Function() OnUi(form, Function() form.lblTotal.Text) = "7.25"))

@@ -17,6 +17,8 @@ Public Class SensorTests
         WriteIni("")
         Using device As New StandIn(model, "COM10", "60000")
             Dim sensor As Object = NewSensor(model, "COM10")
+            Assert.False(sensor.Calibrate(1S, counts_, loads_))
+            Assert.False(sensor.SaveFit())
             Assert.True(sensor.Calibrate(4S, counts_, loads_))
             Assert.Equal(0.00000001, sensor.QuadraticFit.Coeff(2), 12)
             Assert.True(sensor.SaveFit())
