@@ -25,11 +25,11 @@ Public Module DataReceivedPump
     Private ReadOnly onDataReceived_ As MethodInfo = GetType(SerialPort).GetMethod("OnDataReceived", BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {GetType(SerialDataReceivedEventArgs)}, Nothing)
     Private ReadOnly eventArgs_ As Object = Activator.CreateInstance(GetType(SerialDataReceivedEventArgs), BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, New Object() {SerialData.Chars}, Nothing)
 
-    ' The bytes a port held when its handler last returned having read none of them, or -1.
-    Private ReadOnly unread_ As New ConcurrentDictionary(Of LoadVUE.SerialPort, Integer)
+    ' The bytes a port held when its handler last returned having taken none of them, or -1.
+    Private ReadOnly untaken_ As New ConcurrentDictionary(Of LoadVUE.SerialPort, Integer)
 
     ''' <summary>
-    ''' Starts a thread that, every 5 ms, raises DataReceived for each device that devices() gives.
+    ''' Starts a thread that, every millisecond, raises DataReceived for each device that devices() gives.
     ''' </summary>
     Public Sub Start(ByVal devices As Func(Of IEnumerable))
         Dim pump As New Thread(
@@ -41,7 +41,7 @@ Public Module DataReceivedPump
                         Array.ForEach(If(devices(), {}).Cast(Of Object).ToArray, AddressOf RaiseDataReceived)
                     Catch ex As InvalidOperationException
                     End Try
-                    Thread.Sleep(5)
+                    Thread.Sleep(1)
                 Loop
             End Sub)
         pump.IsBackground = True
@@ -50,7 +50,7 @@ Public Module DataReceivedPump
 
     ''' <summary>
     ''' Raises DataReceived of the device's port (its thisPort) if its bytes reach the threshold,
-    ''' unless its handler has just left them all unread.
+    ''' unless its handler has just left them all untaken.
     ''' </summary>
     Public Sub RaiseDataReceived(ByVal device As Object)
         Dim port As LoadVUE.SerialPort = PortOf(device)
@@ -59,13 +59,13 @@ Public Module DataReceivedPump
             Try
                 If Not port.IsOpen Then Return
                 Dim count As Integer = port.BytesToRead
-                ' Bytes left unread count as new once something has read any of them.
-                If count < unread_.GetOrAdd(port, -1) Then unread_(port) = -1
-                If count >= port.ReceivedBytesThreshold AndAlso count <> unread_(port) Then
+                ' Bytes left untaken count as new once something has taken any of them.
+                If count < untaken_.GetOrAdd(port, -1) Then untaken_(port) = -1
+                If count >= port.ReceivedBytesThreshold AndAlso count <> untaken_(port) Then
+                    Dim taken As Integer = port.InputTaken
                     onDataReceived_.Invoke(port, New Object() {eventArgs_})
-                    ' A handler that read nothing is called again only when more bytes come.
-                    Dim left As Integer = If(port.IsOpen, port.BytesToRead, 0)
-                    unread_(port) = If(left = count, left, -1)
+                    ' A handler that took no input is called again only when more bytes come.
+                    untaken_(port) = If(port.InputTaken = taken, count, -1)
                 End If
             Catch ex As Exception
                 ' A port closed meanwhile, or a handler's error, which Windows would not pass on either.

@@ -75,6 +75,19 @@ Public Class SensorTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CalibratedUnits_ComeFromTheIni_ForAnILoadThatAnswersEToUnits()
+        WriteIni("[CalibratedUnits]" & vbLf & "ILOAD-1001=kg" & vbLf)
+        Using device As New StandIn("iload", "COM10", "0")
+            Using port As New System.IO.Ports.SerialPort("COM10", 9600)
+                port.Open()
+                port.Write("UNITS E" & vbCr)
+            End Using
+            ' The capacity, 50 kg, in pounds.
+            Assert.Equal(110, CType(NewSensor("iload", "COM10"), clsLsUsbSensor).LoadCapacity)
+        End Using
+    End Sub
+
     <Theory, InlineData("iload"), InlineData("fcm")>
     Public Sub HardwareCoefficients_BurnsTheQuadraticFitAndReadsItBack(ByVal model As String)
         WriteIni("")
