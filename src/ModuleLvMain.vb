@@ -1,9 +1,9 @@
 Option Compare Text
 
 ''' <summary>
-''' The start. The splash scans the ports into gLsDevices_ and closes; then the window of the
-''' first kind of device found runs: frmILoadFree for an iLoad, else frmFcmFree for an FCM. With
-''' nothing found the program ends.
+''' The start. The splash scans the ports into gLsDevices_ and closes; then the hot-plug watchers
+''' start and the window of the first kind of device found runs: frmILoadFree for an iLoad, else
+''' frmFcmFree for an FCM. With nothing found the program ends.
 ''' </summary>
 Module ModuleLvMain
     Public gLsDevices_ As clsLsDevices
@@ -20,7 +20,8 @@ Module ModuleLvMain
 
         Application.EnableVisualStyles()
         Application.Run(New frmSplash)
-        If gLsDevices_ Is Nothing Then Return
+        If gLsDevices_ Is Nothing OrElse gLsDevices_.Count = 0 Then Return
+        gLsDevices_.StartWatchers()
 
         If gLsDevices_.Any(Function(d) d.ComPortType = clsLsDevice.Enum_LsDevice.iLoad) Then
             Application.Run(New frmILoadFree)

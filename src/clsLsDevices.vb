@@ -67,6 +67,9 @@ Public Class clsLsDevices
         ftdiVidPid_ = My.Settings.ftdiVidPid
         ds2500VidPid_ = My.Settings.ds2500VidPid
         RefreshPortList()
+    End Sub
+
+    Public Sub StartWatchers()
         For Each watcher In {deleteILoadWatcher_, addILoadWatcher_, deleteFtidWatcher_, addFtidWatcher_} : watcher.Start() : Next
     End Sub
 

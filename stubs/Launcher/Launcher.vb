@@ -37,8 +37,8 @@ Public Module DataReceivedPump
                 Do
                     Try
                         ' A copy, for the device watchers change the list; a copy that a change
-                        ' breaks is made again next time.
-                        Array.ForEach(If(devices(), {}).Cast(Of Object).ToArray, AddressOf RaiseDataReceived)
+                        ' breaks is made again next time, and a gap a change leaves in it is passed over.
+                        Array.ForEach(If(devices(), {}).Cast(Of Object).Where(Function(d) d IsNot Nothing).ToArray, AddressOf RaiseDataReceived)
                     Catch ex As InvalidOperationException
                     End Try
                     Thread.Sleep(1)

@@ -28,7 +28,6 @@ Public Class DeviceListTests
                 Assert.Equal("COM21", devices(0).PortName)
                 Assert.Equal(4, devices.Count)
             Finally
-                devices.DestroyWatchers()
                 ModuleLvMain._gUseHighSpeed = False
             End Try
         End Using
@@ -39,40 +38,43 @@ Public Class DeviceListTests
         WriteIni("")
         NewDeviceList()
         Using ftdiILoad As New StandIn("ftdi-iload", "COM24", "1")
-            Dim devices As clsLsDevices = clsLsDevices.Instance
-            devices.DestroyWatchers()
-            Assert.Equal("clsLsUsbSensor", devices(0).GetType.Name)
+            Assert.Equal("clsLsUsbSensor", clsLsDevices.Instance()(0).GetType.Name)
         End Using
     End Sub
 
     <Fact>
-    Public Sub HotPlug_AddsAndDeletesDevices_UntilTheWatchersAreDestroyed()
+    Public Sub HotPlug_WhileTheWindowRuns_AddsAndDeletesDevices_UntilTheProgramEnds()
         WriteIni("")
-        NewDeviceList()
-        Dim devices As clsLsDevices = clsLsDevices.Instance
         Dim added As New ConcurrentQueue(Of String), deleted As New ConcurrentQueue(Of String)
-        AddHandler devices.Added, Sub(port) added.Enqueue(port)
-        AddHandler devices.Deleted, Sub(port) deleted.Enqueue(port)
-        Try
-            Using fcm As New StandIn("fcm", "COM26", "1")
-                Assert.True(Until(Function() added.Contains("COM26") AndAlso devices.Contains("COM26"), 30))
+        Dim plugged As StandIn
+        Using fcm As New StandIn("fcm", "COM26", "1")
+            Dim program As Thread = StartProgram()
+            Dim form As Form = WaitForm("frmFcmFree")
+            Assert.NotNull(form)
+            Dim devices As clsLsDevices = ModuleLvMain.gLsDevices_
+            AddHandler devices.Added, Sub(port) added.Enqueue(port)
+            AddHandler devices.Deleted, Sub(port) deleted.Enqueue(port)
+            Using fcm2 As New StandIn("fcm", "COM28", "1")
+                Assert.True(Until(Function() added.Contains("COM28") AndAlso devices.Contains("COM28"), 30))
                 Using iLoad As New StandIn("iload", "COM27", "1")
                     Assert.True(Until(Function() added.Contains("COM27") AndAlso devices.Contains("COM27"), 30))
                     Assert.IsType(Of clsLsUsbSensor)(devices.Find("COM27"))
                 End Using
-                ' The iLoad goes, though an FCM stands before it in the list.
+                ' The iLoad goes, though FCMs stand before it in the list.
                 Assert.True(Until(Function() deleted.Contains("COM27") AndAlso Not devices.Contains("COM27")))
-                Assert.True(devices.Contains("COM26"))
             End Using
-            Assert.True(Until(Function() deleted.Contains("COM26") AndAlso devices.Count = 0))
+            Assert.True(Until(Function() deleted.Contains("COM28") AndAlso Not devices.Contains("COM28")))
+            Assert.True(devices.Contains("COM26"))
 
-            devices.DestroyWatchers()
-            Using iLoad As New StandIn("iload", "COM28", "1")
-                Thread.Sleep(6000)
-            End Using
-            Assert.DoesNotContain("COM28", added)
-        Finally
-            devices.DestroyWatchers()
-        End Try
+            ' Once the program ends, its watchers see nothing come or go.
+            OnUi(form, Sub() form.Close())
+            Assert.True(program.Join(20000))
+            plugged = New StandIn("iload", "COM29", "1")
+        End Using
+        Using plugged
+            Thread.Sleep(6000)
+        End Using
+        Assert.DoesNotContain("COM29", added)
+        Assert.DoesNotContain("COM26", deleted)
     End Sub
 End Class

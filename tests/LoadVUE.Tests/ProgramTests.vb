@@ -51,11 +51,16 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub Start_WithAnFcm_OpensItsWindow_AndCloseGivesTheFcmBackItsUnits()
+    Public Sub Start_WithAnFcmPluggedWhileTheBoxWaits_OpensItsWindow_AndCloseGivesTheFcmBackItsUnits()
         WriteIni("")
+        Dim program As Thread = StartProgram()
+        Dim box As Form = WaitForm("MessageBoxForm")
+        Assert.NotNull(box)
         Using fcm As New StandIn("fcm", "COM4", "7.25")
-            Dim program As Thread = StartProgram()
-            Dim form As frmFcmFree = CType(WaitForm("frmFcmFree"), frmFcmFree)
+            ' Time for a watcher to see it, were one running while the box waits.
+            Thread.Sleep(8000)
+            Answer(box, DialogResult.Retry)
+            Dim form As frmFcmFree = CType(WaitForm("frmFcmFree", 20), frmFcmFree)
             Assert.NotNull(form)
             Assert.True(Until(Function() OnUi(form, Function() form.portName0.Text) = "COM4"))
             Assert.Equal("LoadVUE (DI-1000)", OnUi(form, Function() form.Text))
