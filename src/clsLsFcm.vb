@@ -301,7 +301,8 @@ Public Class clsLsFcm
 
                 Case ENUM_QUERY_TYPE.hardwareTare
                     ' qType is reused to hold the running mode. Polling is suspended while the
-                    ' flush and TARE run, and then the previous mode is restored.
+                    ' flush runs. The mode is restored before TARE is sent, so the handler takes
+                    ' the "Tared" reply, however soon it comes, and polls on.
                     qType = queryType_
                     queryType_ = ENUM_QUERY_TYPE.none
                     ' clear data packets
@@ -310,9 +311,8 @@ Public Class clsLsFcm
 
                     FlushThisPort()
                     thisPort.DiscardOutBuffer()
-                    thisPort.Write("TARE" & vbCr)
-
                     queryType_ = qType
+                    thisPort.Write("TARE" & vbCr)
                     w0Avg.Reset()
 
             End Select

@@ -10,7 +10,8 @@ bash "$root/stubs/mono-serial.sh" > mono-serial.config
 # openbox leaves at once where a window manager runs already.
 if [ -n "$DISPLAY" ]; then openbox & wm=$!; sleep 1; fi
 runner=$(find "$(dotnet nuget locals global-packages -l | sed 's/^[^:]*: *//')" -path '*xunit.runner.console/2.9.3/tools/net452/xunit.console.exe')
-mono --debug --config mono-serial.config "$runner" LoadVUE.Tests.dll -parallel none -noshadow "$@" | tee test-output.txt
+# A run that hangs is stopped, well within CI's time.
+timeout 1800 mono --debug --config mono-serial.config "$runner" LoadVUE.Tests.dll -parallel none -noshadow "$@" | tee test-output.txt
 status=${PIPESTATUS[0]}
 [ -n "$wm" ] && kill $wm
 # The runner's totals as a plain closing line.

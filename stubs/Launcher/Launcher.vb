@@ -25,8 +25,8 @@ Public Module DataReceivedPump
     Private ReadOnly onDataReceived_ As MethodInfo = GetType(SerialPort).GetMethod("OnDataReceived", BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {GetType(SerialDataReceivedEventArgs)}, Nothing)
     Private ReadOnly eventArgs_ As Object = Activator.CreateInstance(GetType(SerialDataReceivedEventArgs), BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, New Object() {SerialData.Chars}, Nothing)
 
-    ' The bytes a port held when its handler last returned having taken none of them, or -1.
-    Private ReadOnly untaken_ As New ConcurrentDictionary(Of LoadVUE.SerialPort, Integer)
+    ' The bytes a port held, and its input taken, when its handler last returned having taken none.
+    Private ReadOnly untaken_ As New ConcurrentDictionary(Of LoadVUE.SerialPort, (Count As Integer, Taken As Integer))
 
     ''' <summary>
     ''' Starts a thread that, every millisecond, raises DataReceived for each device that devices() gives.
@@ -58,14 +58,11 @@ Public Module DataReceivedPump
         SyncLock port
             Try
                 If Not port.IsOpen Then Return
-                Dim count As Integer = port.BytesToRead
-                ' Bytes left untaken count as new once something has taken any of them.
-                If count < untaken_.GetOrAdd(port, -1) Then untaken_(port) = -1
-                If count >= port.ReceivedBytesThreshold AndAlso count <> untaken_(port) Then
-                    Dim taken As Integer = port.InputTaken
+                Dim count As Integer = port.BytesToRead, taken As Integer = port.InputTaken
+                ' A handler that took no input is called again only when bytes come or go.
+                If count >= port.ReceivedBytesThreshold AndAlso Not untaken_.GetOrAdd(port, (-1, -1)).Equals((count, taken)) Then
                     onDataReceived_.Invoke(port, New Object() {eventArgs_})
-                    ' A handler that took no input is called again only when more bytes come.
-                    untaken_(port) = If(port.InputTaken = taken, count, -1)
+                    untaken_(port) = If(port.InputTaken = taken, (count, taken), (-1, -1))
                 End If
             Catch ex As Exception
                 ' A port closed meanwhile, or a handler's error, which Windows would not pass on either.

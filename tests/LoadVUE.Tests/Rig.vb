@@ -78,9 +78,12 @@ Friend Module Rig
     End Sub
 
     ''' <summary>
-    ''' The program's Sub Main, run on a thread of its own with a fresh device list.
+    ''' The program's Sub Main, run on a thread of its own with a fresh device list, once the
+    ''' windows that a failed test left open are closed.
     ''' </summary>
     Public Function StartProgram() As Thread
+        Array.ForEach(OpenForms(), Sub(f) f.BeginInvoke(New Action(AddressOf f.Close)))
+        Until(Function() OpenForms().Length = 0)
         NewDeviceList()
         Dim program As New Thread(AddressOf ModuleLvMain.Main)
         program.SetApartmentState(ApartmentState.STA)
