@@ -77,11 +77,12 @@ Friend Module AuxFunctions
         Dim i As Int64
         Dim j As Int64
 
+        ' Zero has no logarithm; it is all zero bits, as in IEEE 754.
+        If inputValue = 0 Then Return "0000000000"
         sign = IIf(inputValue <= 0, 0, 1)   'Sign is 0 for values <= 0 and 1 for positive values
         inputValue = Math.Abs(inputValue)   'Get Absolute Value of Decimal Measurement 
 
-        ' Example: 10 gives log2 = 3.32, so exponent 3 and exponentFIX 130, hex 82. An input of 0
-        ' has no finite logarithm.
+        ' Example: 10 gives log2 = 3.32, so exponent 3 and exponentFIX 130, hex 82.
         exponent = Int(Math.Log(inputValue) / Math.Log(2))    'Gets the exponent of 2**exp as the 0,1,2,3.... value. This is originally represented as 127+exp in binary inside the IEE754 standard
         exponentFIX = exponent + 127    'Stores the CONSTANT 127+exponent to identify the exponent of the number as 2*exp INSIDE the IEE754 standard
 
@@ -101,10 +102,10 @@ Friend Module AuxFunctions
         'Assign to binary string the value of the 32 binary bit of IEEE754
         'IEE754 binary structure 32 bit = b31b30b29b28.b27b26...b1b0
         sIEE754 = arIEE754(0)   'Bits 31, 30, 29 and 28
-        For i = 1 To 3 : sIEE754 += arIEE754(i) : Next
+        For i = 1 To 3 : sIEE754 &= arIEE754(i) : Next
         For i = 1 To 7
             For j = 0 To 3
-                sIEE754 += arIEE754((i * 4) + j)
+                sIEE754 &= arIEE754((i * 4) + j)
             Next
         Next
 

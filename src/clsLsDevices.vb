@@ -342,13 +342,14 @@ Public Class clsLsDevices
                 If pd.Name = "PNPDeviceID" AndAlso pd.Value.ToString.Contains(iLoadVidPid_) Then
                     portName = mBase.Properties("DeviceId").Value      'a comport is a comport, iLoad or FCM
                     If portName Like "COM#*" Then
-                        DetectFtdiWidgetType(portName, baudRate, comPortType)
-
-                        ' Every matching port is added as an iLoad. The FTDI probe only supplies
-                        ' the baud rate, which is 9600 when nothing answered.
-                        Dim iLoad = New clsLsUsbSensor(portName, baudRate, clsLsDevice.Enum_LsDevice.iLoad, iLoadVidPid_)
-                        lsDevices_.Add(iLoad)
-                        RaiseEvent Added(portName)
+                        ' As in RefreshPortList, the port is probed as a USB device, whose
+                        ' commands upset no iLoad, and only an iLoad is added, at 9600.
+                        DetectMicroChipWidgetType(portName, baudRate, comPortType)
+                        If comPortType = clsLsDevice.Enum_LsDevice.iLoad Then
+                            Dim iLoad = New clsLsUsbSensor(portName, baudRate, clsLsDevice.Enum_LsDevice.iLoad, iLoadVidPid_)
+                            lsDevices_.Add(iLoad)
+                            RaiseEvent Added(portName)
+                        End If
                     End If
                 End If
             Catch ex As Exception

@@ -138,8 +138,10 @@ Public Class clsLsDs2500
             TryOpen()
             Select Case qType
                 Case ENUM_QUERY_TYPE.load
-                    ' The units are read before queryType_ becomes load, so the UNIT reply is read
-                    ' here with ReadTo and not taken by the DataReceived handler.
+                    ' queryType_ is none until the units are read, also when a load query already
+                    ' runs, so the UNIT reply is read here with ReadTo and not taken by the
+                    ' DataReceived handler.
+                    queryType_ = ENUM_QUERY_TYPE.none
                     FlushThisPort()
                     ReadUnits()
                     queryType_ = qType
@@ -340,6 +342,7 @@ Public Class clsLsDs2500
                 Exit Sub
             Catch ex As Exception
                 e = ex
+                Try : thisPort.Dispose() : Catch : End Try
                 CreateThisPort()
             End Try
         End If

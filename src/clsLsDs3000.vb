@@ -179,10 +179,11 @@ Public Class clsLsDs3000
 
       Select Case (qType)
         Case ENUM_QUERY_TYPE.load
+          ' ReadUnits uses a synchronous ReadTo. queryType_ is none until it has run, also when
+          ' a load query already runs, so the DataReceived handler cannot take its reply.
+          queryType_ = ENUM_QUERY_TYPE.none
           'Flush the buffers
           FlushThisPort()
-          ' ReadUnits uses a synchronous ReadTo. It runs before queryType_ and the threshold
-          ' change, so the DataReceived handler cannot take its reply.
           ReadUnits()
 
           'Start readings
@@ -364,6 +365,7 @@ Public Class clsLsDs3000
         FlushThisPort()
         Exit Sub
       Catch ex As Exception
+        Try : thisPort.Dispose() : Catch : End Try
         CreateThisPort()
       End Try
     End If

@@ -211,6 +211,7 @@ Public Class clsLsFcm
             s0 = thisPort.ReadTo(vbCr).Trim
             thisPort.DiscardInBuffer()
             coeff(0) = CStr(s0)
+            Return True
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -222,8 +223,8 @@ Public Class clsLsFcm
     Public Sub BurnHardwareCoefficients()
         Dim s0 As String
 
-        ' Nothing is written unless Calibrate succeeded. The quadratic fit is built by Calibrate
-        ' only from three or more points.
+        ' Nothing is written unless Calibrate succeeded. From two points the quadratic fit is the
+        ' line, so K2 is written as 0.
         If isCalibrated_ = False Then Exit Sub
 
         Try
@@ -349,8 +350,7 @@ Public Class clsLsFcm
                     s0 = thisPort.ReadTo(vbCr).Trim()
                     thisPort.DiscardInBuffer()
                     ' The next W request is sent before this reply is parsed, so a parse error
-                    ' swallowed by the empty Catch does not stop polling. Each reply triggers
-                    ' exactly one new request.
+                    ' does not stop polling. Each reply triggers exactly one new request.
                     thisPort.Write(o0w1)    ' query for more
 
                     ' A reply containing "Tared" is not a reading, so it is not averaged.
@@ -372,7 +372,10 @@ Public Class clsLsFcm
                         ' packet.
                         RaiseEvent WData_Received(sensorId_, dataPacket_)
                     End SyncLock
-                Catch
+                Catch ex
+                    RaiseEvent PortException(ex.Message)
+                    ' A reply that never ended sent no request, so one is sent here.
+                    If TypeOf ex Is TimeoutException Then thisPort.Write(o0w1)
                 Finally
                 End Try
 
@@ -438,16 +441,20 @@ Public Class clsLsFcm
                 Return False
             End If
 
-            ' With fewer points, the quadratic and cubic fields are not rebuilt; SaveFit uses
-            ' nPoint_ to skip them.
+            ' With fewer points, the quadratic and cubic fits are the fit of the degree below,
+            ' so none is left from an earlier calibration; SaveFit uses nPoint_ to skip them.
             If nPoint_ >= 3 Then
                 quadraticFit_ = New CurveFit(x, y, nPoint_)
                 quadraticFit_.Fit(CurveFit.FitType.Quadratic)
+            Else
+                quadraticFit_ = linearFit_
             End If
 
             If nPoint_ >= 4 Then
                 cubicFit_ = New CurveFit(x, y, nPoint_)
                 cubicFit_.Fit(CurveFit.FitType.Cubic)
+            Else
+                cubicFit_ = quadraticFit_
             End If
 
             ' x holds counts and y holds loads. x.Length must be at least nPoint, because SaveFit
@@ -813,9 +820,9 @@ Public Class clsLsFcm
                 Thread.Sleep(500)
                 s1 = thisPort.ReadTo(vbCr).Trim()
                 thisPort.DiscardInBuffer()
-                ' The capacity returned is the device's raw reply, not converted to output units
-                ' as in the constructor. On failure the function returns 0.
-                loadCapacity_ = CInt(Val(s1))
+                ' The capacity is kept in output units, as in the constructor. On failure the
+                ' function returns 0.
+                loadCapacity_ = CInt(clsUnits.ConvertToOutputUnits(Val(s1)))
                 Return loadCapacity_
             End With
 

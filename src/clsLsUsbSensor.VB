@@ -238,7 +238,7 @@ Public Class clsLsUsbSensor
             tempString = thisPort.ReadTo(ControlChars.Cr).Trim
             thisPort.DiscardInBuffer()
             coeff(0) = tempString
-
+            Return True
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -501,14 +501,19 @@ Public Class clsLsUsbSensor
                 Return False
             End If
 
+            ' With fewer points, the quadratic and cubic fits are the fit of the degree below.
             If nPoint_ >= 3 Then
                 quadraticFit_ = New CurveFit(x, y, nPoint_)
                 quadraticFit_.Fit(CurveFit.FitType.Quadratic)
+            Else
+                quadraticFit_ = linearFit_
             End If
 
             If nPoint_ >= 4 Then
                 cubicFit_ = New CurveFit(x, y, nPoint_)
                 cubicFit_.Fit(CurveFit.FitType.Cubic)
+            Else
+                cubicFit_ = quadraticFit_
             End If
 
             Dim i As Integer
@@ -871,7 +876,8 @@ Public Class clsLsUsbSensor
                 tempString = thisPort.ReadTo(ControlChars.Cr).Trim
                 thisPort.DiscardInBuffer()
 
-                Me._loadCapacity = Val(tempString)
+                ' Kept in output units, as in the constructor.
+                Me._loadCapacity = clsUnits.ConvertToOutputUnits(Me._calibratedUnits, Val(tempString))
                 BurnLoadCapacity = Me._loadCapacity
 
             End With

@@ -132,6 +132,7 @@ Public Class frmFcmFree
                 ' holds by then.
                 lblTotal.Text = Format(0, _sDisplayFormat)
             Catch ex As Exception
+                ShowStatusMessage(ex.Message, True)
             End Try
         Finally
             Hourglass.ReleaseHourglass(True)
@@ -145,7 +146,7 @@ Public Class frmFcmFree
             Try
                 ci.sensor.StopQuery()
             Catch ex As Exception
-
+                ShowStatusMessage(ex.Message, True)
             End Try
         Next
 
@@ -168,6 +169,7 @@ Public Class frmFcmFree
         Dim chNo As UInt16
         For chNo = 0 To CType(CHANNEL_COUNT - 1, UInt16)
             If Not _channel(chNo).sensor Is Nothing Then
+                RemoveHandler _channel(chNo).sensor.WData_Received, AddressOf Me.Sensor_DataReceived
                 If Array.IndexOf(SerialPort.GetPortNames, _channel(chNo).sensor.PortName) >= 0 Then
                     ShowStatusMessage("Closing " & _channel(chNo).sensor.PortName & ". Please wait...")
                     Try

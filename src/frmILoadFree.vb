@@ -137,6 +137,7 @@ Public Class frmILoadFree
                 ' _load.
                 lblTotal.Text = Format(0, _sDisplayFormat)
             Catch ex As Exception
+                ShowStatusMessage(ex.Message, True)
             End Try
         Finally
             Hourglass.ReleaseHourglass(True)
@@ -150,7 +151,7 @@ Public Class frmILoadFree
             Try
                 ci.sensor.StopQuery()
             Catch ex As Exception
-
+                ShowStatusMessage(ex.Message, True)
             End Try
         Next
 
@@ -173,6 +174,7 @@ Public Class frmILoadFree
         Dim chNo As UInt16
         For chNo = 0 To CType(CHANNEL_COUNT - 1, UInt16)
             If Not _channel(chNo).sensor Is Nothing Then
+                RemoveHandler _channel(chNo).sensor.WData_Received, AddressOf Me.Sensor_DataReceived
                 If Array.IndexOf(SerialPort.GetPortNames, _channel(chNo).sensor.PortName) >= 0 Then
                     ShowStatusMessage("Closing " & _channel(chNo).sensor.PortName & ". Please wait...")
                     Try

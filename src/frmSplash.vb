@@ -13,6 +13,7 @@ Public Class frmSplash
             activatedOnce = False
             Application.DoEvents()
             ScanPorts()
+            RemoveHandler clsLsDevices.PortScanning, AddressOf gLsDevices__PortScanning
             'CLOSE FORM!!!
             Me.Close()
         End If

@@ -5,7 +5,8 @@
 ' MODEL is iload, fcm, ds3000 or ds2500. The loads are raw: mLB for the iLoad and the interfaces,
 ' lb for the FCM. The iLoad and the FCM give them in turn, one a reading; an interface has a
 ' channel for each (at most four) and gives channel c the load c mod the number of loads, its
-' status being 1 for the channels that have a load of their own and 0 for the others.
+' status being 1 for the channels that have a load of their own and 0 for the others. An FCM load
+' written with a ! after it, as 7.25!, is a reply that stops before its line end.
 Option Compare Text
 
 Imports System.IO
@@ -15,6 +16,7 @@ Imports System.Globalization
 Module DeviceStandIn
     Private model_ As String
     Private ReadOnly loads_ As New List(Of Double)
+    Private ReadOnly cut_ As New List(Of Boolean)
     Private turn_ As Integer
     Private ReadOnly offsets_(3) As Double
     Private serialNo_ As String
@@ -29,9 +31,10 @@ Module DeviceStandIn
     Sub Main(ByVal args() As String)
         model_ = args(0)
         For Each load As String In args.Skip(1)
-            loads_.Add(Double.Parse(load, CultureInfo.InvariantCulture))
+            loads_.Add(Double.Parse(load.TrimEnd("!"c), CultureInfo.InvariantCulture))
+            cut_.Add(load.EndsWith("!"))
         Next
-        If loads_.Count = 0 Then loads_.Add(0)
+        If loads_.Count = 0 Then loads_.Add(0) : cut_.Add(False)
         serialNo_ = model_.ToUpper & "-1001"
         units_ = If(model_ = "iload", "mLB", If(model_ = "fcm", "KG", "LB"))
         output_ = Console.OpenStandardOutput()
@@ -52,8 +55,8 @@ Module DeviceStandIn
         Loop
     End Sub
 
-    Private Sub Send(ByVal line As String)
-        Dim bytes() As Byte = Text.Encoding.ASCII.GetBytes(line & vbCrLf)
+    Private Sub Send(ByVal line As String, Optional ByVal ending As String = vbCrLf)
+        Dim bytes() As Byte = Text.Encoding.ASCII.GetBytes(line & ending)
         SyncLock output_
             output_.Write(bytes, 0, bytes.Length)
             output_.Flush()
@@ -93,8 +96,14 @@ Module DeviceStandIn
                 Return If(model_ = "fcm", "Unit Tared", "OK")
             Case "W", "o0W1"
                 Dim load As Double = loads_(turn_ Mod loads_.Count) - offsets_(0)
+                Dim cut As Boolean = cut_(turn_ Mod loads_.Count)
                 turn_ += 1
-                If model_ = "fcm" Then Return String.Format(CultureInfo.InvariantCulture, "{0,8:0.00} {1}", ConvertCurrentUnits(load), units_)
+                If model_ = "fcm" Then
+                    Dim reply As String = String.Format(CultureInfo.InvariantCulture, "{0,8:0.00} {1}", ConvertCurrentUnits(load), units_)
+                    If Not cut Then Return reply
+                    Send(reply, "")
+                    Return Nothing
+                End If
                 Return load.ToString(CultureInfo.InvariantCulture)
             Case "S", "o0S1", "R"
                 If model_.StartsWith("ds") Then Return Channels(False)

@@ -59,6 +59,7 @@ Public Class DeviceListTests
                 Using iLoad As New StandIn("iload", "COM27", "1")
                     Assert.True(Until(Function() added.Contains("COM27") AndAlso devices.Contains("COM27"), 30))
                     Assert.IsType(Of clsLsUsbSensor)(devices.Find("COM27"))
+                    Assert.Equal(9600UI, devices.Find("COM27").BaudRate)
                 End Using
                 ' The iLoad goes, though FCMs stand before it in the list.
                 Assert.True(Until(Function() deleted.Contains("COM27") AndAlso Not devices.Contains("COM27")))

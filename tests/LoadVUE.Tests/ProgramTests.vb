@@ -56,7 +56,8 @@ Public Class ProgramTests
         Dim program As Thread = StartProgram()
         Dim box As Form = WaitForm("MessageBoxForm")
         Assert.NotNull(box)
-        Using fcm As New StandIn("fcm", "COM4", "7.25")
+        ' Every other reply stops before its line end.
+        Using fcm As New StandIn("fcm", "COM4", "7.25!", "7.25")
             ' Time for a watcher to see it, were one running while the box waits.
             Thread.Sleep(8000)
             Answer(box, DialogResult.Retry)

@@ -9,6 +9,7 @@ Imports System.Reflection
 ''' </summary>
 Friend Module Rig
     Private ReadOnly pumped_ As New ConcurrentBag(Of Object)
+    Private program_ As Thread
 
     Sub New()
         ' The launcher's pump, for the program's device list and for the devices that tests make.
@@ -39,9 +40,13 @@ Friend Module Rig
     End Sub
 
     ''' <summary>
-    ''' Stops the watchers of the device list and forgets it, so that Instance scans anew.
+    ''' Closes what a failed test left open and waits for its program to end, then stops the
+    ''' watchers of the device list and forgets it, so that Instance scans anew.
     ''' </summary>
     Public Sub NewDeviceList()
+        Array.ForEach(OpenForms(), Sub(f) f.BeginInvoke(New Action(AddressOf f.Close)))
+        Until(Function() OpenForms().Length = 0)
+        If program_ IsNot Nothing Then program_.Join(20000)
         Dim instance As FieldInfo = GetType(clsLsDevices).GetField("instance_", BindingFlags.NonPublic Or BindingFlags.Static)
         If instance.GetValue(Nothing) IsNot Nothing Then CType(instance.GetValue(Nothing), clsLsDevices).DestroyWatchers()
         instance.SetValue(Nothing, Nothing)
@@ -82,14 +87,12 @@ Friend Module Rig
     ''' windows that a failed test left open are closed.
     ''' </summary>
     Public Function StartProgram() As Thread
-        Array.ForEach(OpenForms(), Sub(f) f.BeginInvoke(New Action(AddressOf f.Close)))
-        Until(Function() OpenForms().Length = 0)
         NewDeviceList()
-        Dim program As New Thread(AddressOf ModuleLvMain.Main)
-        program.SetApartmentState(ApartmentState.STA)
-        program.IsBackground = True
-        program.Start()
-        Return program
+        program_ = New Thread(AddressOf ModuleLvMain.Main)
+        program_.SetApartmentState(ApartmentState.STA)
+        program_.IsBackground = True
+        program_.Start()
+        Return program_
     End Function
 
     Public Function WaitForm(ByVal kind As String, Optional ByVal seconds As Integer = 60) As Form

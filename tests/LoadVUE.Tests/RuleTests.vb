@@ -71,6 +71,13 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub Ieee754Hex_HoldsTheExponentAndTheSignedMantissa_AndReadsBack()
+        Assert.Equal("8220000000", DoubleToIEEE754HexString(10))
+        Assert.Equal(-2.5, IEEEDecimalToDouble(DoubleToIEEE754HexString(-2.5)))
+        Assert.Equal("0000000000", DoubleToIEEE754HexString(0))
+    End Sub
+
+    <Fact>
     Public Sub IniFile_GivesDefaultsForWhatIsMissing_AndWritesSectionsAndKeys()
         File.Delete(Path.Combine(GetAppPath(), "LoadVUE.ini"))
         Dim ini As New LvIniFile

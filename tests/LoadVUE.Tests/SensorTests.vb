@@ -36,6 +36,10 @@ Public Class SensorTests
             Assert.Equal(98.0, sensor.GetLoadFromCounts(CurveFit.FitType.Quadratic), 6)
             sensor.SetSoftwareTarePoint(CurveFit.FitType.Quadratic)
             Assert.Equal(0.0, sensor.GetLoadFromCounts(CurveFit.FitType.Quadratic), 6)
+
+            ' From two points, the default (quadratic) fit is the line.
+            Assert.True(sensor.Calibrate(2S, counts_, loads_))
+            Assert.Equal(sensor.GetLoadFromCounts(CurveFit.FitType.Linear), sensor.GetLoadFromCounts(), 6)
             sensor.Dispose()
         End Using
     End Sub
@@ -96,10 +100,16 @@ Public Class SensorTests
             Assert.True(sensor.Calibrate(3S, counts_, loads_))
             sensor.BurnHardwareCoefficients()
             Dim coefficients(2) As String
-            sensor.ReadHardwareCoefficients(coefficients)
+            Assert.True(sensor.ReadHardwareCoefficients(coefficients))
             For k As Integer = 0 To 2
                 Assert.Equal(Format(sensor.QuadraticFit.Coeff(k), "0.0000000E0"), coefficients(k))
             Next
+
+            ' From two points, the line is burnt, with no square term.
+            Assert.True(sensor.Calibrate(2S, counts_, loads_))
+            sensor.BurnHardwareCoefficients()
+            Assert.True(sensor.ReadHardwareCoefficients(coefficients))
+            Assert.Equal({0, 1, 2}.Select(Function(k) Format(sensor.LinearFit.Coeff(k), "0.0000000E0")), coefficients)
             sensor.Dispose()
         End Using
     End Sub
