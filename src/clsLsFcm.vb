@@ -374,8 +374,9 @@ Public Class clsLsFcm
                     End SyncLock
                 Catch ex
                     RaiseEvent PortException(ex.Message)
-                    ' A reply that never ended sent no request, so one is sent here.
-                    If TypeOf ex Is TimeoutException Then thisPort.Write(o0w1)
+                    ' A reply that never ended sent no request, so one is sent here, unless a
+                    ' tare or stop has suspended polling meanwhile.
+                    If TypeOf ex Is TimeoutException AndAlso queryType_ = ENUM_QUERY_TYPE.load Then thisPort.Write(o0w1)
                 Finally
                 End Try
 
