@@ -23,8 +23,8 @@ Public Class clsLsDevices
     Private ReadOnly ds2500VidPid_ As String 'Dallas 2500 chip VID/PID
     Private WithEvents deleteILoadWatcher_ As ManagementEventWatcher
     Private WithEvents addILoadWatcher_ As ManagementEventWatcher
-    Private WithEvents deleteFtidWatcher_ As ManagementEventWatcher
-    Private WithEvents addFtidWatcher_ As ManagementEventWatcher
+    Private WithEvents deleteFtdiWatcher_ As ManagementEventWatcher
+    Private WithEvents addFtdiWatcher_ As ManagementEventWatcher
 #End Region
 
 #Region "    Definitions"
@@ -60,8 +60,8 @@ Public Class clsLsDevices
         lsDevices_ = New List(Of clsLsDevice)
         deleteILoadWatcher_ = New ManagementEventWatcher("SELECT * FROM __InstanceDeletionEvent WITHIN 2 WHERE TargetInstance ISA 'Win32_SerialPort'")
         addILoadWatcher_ = New ManagementEventWatcher("SELECT * FROM __InstanceCreationEvent WITHIN 2 WHERE TargetInstance ISA 'Win32_SerialPort'")
-        deleteFtidWatcher_ = New ManagementEventWatcher("SELECT * FROM __InstanceDeletionEvent WITHIN 2 WHERE TargetInstance ISA 'Win32_PnPEntity'")
-        addFtidWatcher_ = New ManagementEventWatcher("SELECT * FROM __InstanceCreationEvent WITHIN 2 WHERE TargetInstance ISA 'Win32_PnPEntity'")
+        deleteFtdiWatcher_ = New ManagementEventWatcher("SELECT * FROM __InstanceDeletionEvent WITHIN 2 WHERE TargetInstance ISA 'Win32_PnPEntity'")
+        addFtdiWatcher_ = New ManagementEventWatcher("SELECT * FROM __InstanceCreationEvent WITHIN 2 WHERE TargetInstance ISA 'Win32_PnPEntity'")
         'Initialize fields
         iLoadVidPid_ = My.Settings.iLoadVidPid
         ftdiVidPid_ = My.Settings.ftdiVidPid
@@ -70,7 +70,7 @@ Public Class clsLsDevices
     End Sub
 
     Public Sub StartWatchers()
-        For Each watcher In {deleteILoadWatcher_, addILoadWatcher_, deleteFtidWatcher_, addFtidWatcher_} : watcher.Start() : Next
+        For Each watcher In {deleteILoadWatcher_, addILoadWatcher_, deleteFtdiWatcher_, addFtdiWatcher_} : watcher.Start() : Next
     End Sub
 
     Public Sub RefreshPortList()
@@ -386,7 +386,7 @@ Public Class clsLsDevices
         Next
     End Sub
 
-    Private Sub deleteFtidWatcher__EventArrived(ByVal sender As Object, ByVal e As EventArrivedEventArgs) Handles deleteFtidWatcher_.EventArrived
+    Private Sub deleteFtdiWatcher__EventArrived(ByVal sender As Object, ByVal e As EventArrivedEventArgs) Handles deleteFtdiWatcher_.EventArrived
         Dim comPortType As clsLsDevice.Enum_LsDevice = clsLsDevice.Enum_LsDevice.Unknown
         Dim mBase As ManagementBaseObject
         Dim regex As Regex
@@ -416,7 +416,7 @@ Public Class clsLsDevices
         Next
     End Sub
 
-    Private Sub addFtidWatcher__EventArrived(ByVal sender As Object, ByVal e As EventArrivedEventArgs) Handles addFtidWatcher_.EventArrived
+    Private Sub addFtdiWatcher__EventArrived(ByVal sender As Object, ByVal e As EventArrivedEventArgs) Handles addFtdiWatcher_.EventArrived
 
         Dim baudRate As UInt32
         Dim comPortType As clsLsDevice.Enum_LsDevice = clsLsDevice.Enum_LsDevice.Unknown
@@ -458,7 +458,7 @@ Public Class clsLsDevices
     End Sub
 
     Public Sub DestroyWatchers()
-        For Each watcher In {deleteILoadWatcher_, addILoadWatcher_, deleteFtidWatcher_, addFtidWatcher_} : watcher.Stop() : Next
+        For Each watcher In {deleteILoadWatcher_, addILoadWatcher_, deleteFtdiWatcher_, addFtdiWatcher_} : watcher.Stop() : Next
     End Sub
 
 #Region "IList Methods"
