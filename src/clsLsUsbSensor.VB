@@ -454,7 +454,7 @@ Public Class clsLsUsbSensor
 
                     ' 8/18/2011 -
                     ' Empty rest of buffer
-                    temp = thisPort.ReadExisting
+                    thisPort.ReadExisting()
                     thisPort.DiscardInBuffer()
                     Thread.Sleep(500)
 
@@ -618,7 +618,6 @@ Public Class clsLsUsbSensor
 
     Public Function LoadFit(ByRef nPoint As Short, ByRef x() As Double, ByRef y() As Double) As Boolean
         Dim thisIniFile As New LvIniFile
-        Dim tempDouble As Double
         Dim xx As Short
 
         With thisIniFile
@@ -627,10 +626,8 @@ Public Class clsLsUsbSensor
             nPoint = .GetInteger("nPoint", 0)
             If nPoint > 0 Then
                 For xx = 0 To nPoint - 1
-                    tempDouble = .GetDouble("C" & xx, 0.0)
-                    x(xx) = tempDouble
-                    tempDouble = .GetDouble("L" & xx, 0.0)
-                    y(xx) = tempDouble
+                    x(xx) = .GetDouble("C" & xx, 0.0)
+                    y(xx) = .GetDouble("L" & xx, 0.0)
                 Next
             End If
 
@@ -641,10 +638,10 @@ Public Class clsLsUsbSensor
     End Function
 
     Public Function GetSavedCalibrationDate() As String
-        Dim thisVui As New LvIniFile
+        Dim thisIniFile As New LvIniFile
         Dim temp As String
 
-        With thisVui
+        With thisIniFile
             .Section = serialNo_ & "__Calibration"
             temp = .GetString("DateTime", "")
             If IsDate(temp) Then Return temp
@@ -689,8 +686,7 @@ Public Class clsLsUsbSensor
 
     Public ReadOnly Property CountsAtSoftwareTare() As Double
         Get
-            Dim tmp As Double = Me.countsAtTare_
-            Return tmp
+            Return Me.countsAtTare_
         End Get
     End Property
 
@@ -910,7 +906,7 @@ Public Class clsLsUsbSensor
             If .IsOpen Then
                 Do
                     Try
-                        Dim data As String = thisPort.ReadExisting
+                        thisPort.ReadExisting()
                         Thread.Sleep(100)
 
                     Catch ex As Exception
