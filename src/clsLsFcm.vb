@@ -87,8 +87,8 @@ Public Class clsLsFcm
         Get
             Return sensorId_
         End Get
-        Set(sensorIdX As UInt16)
-            sensorId_ = sensorIdX
+        Set(value As UInt16)
+            sensorId_ = value
         End Set
     End Property
 
@@ -205,12 +205,12 @@ Public Class clsLsFcm
             thisPort.Write("SQB" & vbCr)
             s0 = thisPort.ReadTo(vbCr).Trim
             thisPort.DiscardInBuffer()
-            coeff(1) = CStr(s0)
+            coeff(1) = s0
 
             thisPort.Write("SQC" & vbCr)
             s0 = thisPort.ReadTo(vbCr).Trim
             thisPort.DiscardInBuffer()
-            coeff(0) = CStr(s0)
+            coeff(0) = s0
             Return True
 
         Catch ex As Exception
@@ -340,7 +340,7 @@ Public Class clsLsFcm
         Dim s0 As String
         Dim words() As String
 
-        Dim s_ As Byte
+        Dim k As Byte
         Dim ex As Exception
 
         isPortAlive_ = True
@@ -391,8 +391,8 @@ Public Class clsLsFcm
                     ' At least four fields are required. Only the first four feed s0Avg, and only
                     ' the first channel's average is reported as cc.
                     If words.Length >= 4 Then
-                        For s_ = 0 To s0Avg.Length - 1
-                            s0Avg(s_).NewValue(Val(words(s_)))
+                        For k = 0 To s0Avg.Length - 1
+                            s0Avg(k).NewValue(Val(words(k)))
                         Next
 
                         dataPacket_.timeStamp = Now
@@ -547,7 +547,6 @@ Public Class clsLsFcm
     Public Function LoadFit(ByRef nPoint As Int16, ByRef x() As Double, ByRef y() As Double) As Boolean
         ' Load the saved calibration points for this FCM.
         Dim v As Int16
-        Dim value As Double
         Dim oIniFile As New LvIniFile
 
         With oIniFile
@@ -555,10 +554,8 @@ Public Class clsLsFcm
             nPoint = .GetInteger("nPoint", 0)
             If nPoint > 0 Then
                 For v = 0 To nPoint - 1
-                    value = .GetDouble("C" & v, 0)
-                    x(v) = value
-                    value = .GetDouble("L" & v, 0)
-                    y(v) = value
+                    x(v) = .GetDouble("C" & v, 0)
+                    y(v) = .GetDouble("L" & v, 0)
                 Next
             End If
 
@@ -672,15 +669,15 @@ Public Class clsLsFcm
         Dim words() As String
 
 
-        Dim s_ As Byte
+        Dim k As Byte
         Dim counter As Int16
 
         queryType_ = ENUM_QUERY_TYPE.none
 
         ' perform a moving avg mean reset at the start
         w0Avg.Reset()
-        For s_ = 0 To s0Avg.Length - 1
-            s0Avg(s_).Reset()
+        For k = 0 To s0Avg.Length - 1
+            s0Avg(k).Reset()
         Next
 
         Try
@@ -744,7 +741,6 @@ Public Class clsLsFcm
     End Sub
     Public Function BurnSerialNo(ByVal newName As String) As String
         Dim s1 As String
-        Dim msg As String
 
         BurnSerialNo = String.Empty
         Try
@@ -768,15 +764,13 @@ Public Class clsLsFcm
 
 
         Catch ex As Exception
-            msg = ex.Message
-            MsgBox(msg)
+            MsgBox(ex.Message)
             Exit Function
         Finally
         End Try
     End Function
     Public Function BurnPartNo(ByVal newValue As String) As String
         Dim s1 As String
-        Dim msg As String
 
         BurnPartNo = String.Empty
         Try
@@ -797,8 +791,7 @@ Public Class clsLsFcm
             End With
 
         Catch ex As Exception
-            msg = ex.Message
-            MsgBox(msg)
+            MsgBox(ex.Message)
             Exit Function
         Finally
         End Try
@@ -852,7 +845,7 @@ Public Class clsLsFcm
     End Sub
 
     Private Sub TryOpen()
-        Dim e As String = String.Empty
+        Dim errormsg As String = String.Empty
         Dim tryAgain As Int16
 
         If thisPort Is Nothing Then Exit Sub
@@ -872,7 +865,7 @@ Public Class clsLsFcm
                 thisPort.Open()
                 FlushThisPort()
             Catch ex As Exception
-                e = ex.Message
+                errormsg = ex.Message
             End Try
             If thisPort.IsOpen Then Exit Sub
 
@@ -890,7 +883,7 @@ Public Class clsLsFcm
 
             ' MsgBoxStyle.OkCancel (1) Or YesNo (4) gives 5, the Retry/Cancel button set. Any
             ' answer other than Cancel loops and tries to open the port again.
-            tryAgain = MsgBox("Error opening " & thisPort.PortName & vbCrLf & e, MsgBoxStyle.OkCancel Or MsgBoxStyle.YesNo Or MsgBoxStyle.Question)
+            tryAgain = MsgBox("Error opening " & thisPort.PortName & vbCrLf & errormsg, MsgBoxStyle.OkCancel Or MsgBoxStyle.YesNo Or MsgBoxStyle.Question)
 
             If tryAgain = MsgBoxResult.Cancel Then
                 Throw New Exception("Error opening " & thisPort.PortName)
