@@ -48,16 +48,15 @@ Public Class clsLsDs2500
 
     Public Sub New(ByVal comPort As String, ByVal baudrate As UInteger, ByVal model As clsLsDevice.Enum_LsDevice, ByVal vidpid As String)
         MyBase.New(comPort, baudrate, model, vidpid)
-        Dim e As Exception
 
         Dim iniFile As LvIniFile = New LvIniFile
-        dataPacket_.w = New Double(4) {}
-        dataPacket_.cc = New Double(3) {}
+        dataPacket_.w = New Double(CHANNEL_COUNT) {}
+        dataPacket_.cc = New Double(CHANNEL_COUNT - 1) {}
 
         iniFile.Section = "UsbDirectOptions"
         readingsToAverage_ = iniFile.GetInteger("OperateReadingsToAverage", 1S)
 
-        For i As UInt16 = 0 To 3
+        For i As UInt16 = 0 To CHANNEL_COUNT - 1
             w0Avg(i) = New clsMovingAverage(readingsToAverage_)
             s0Avg(i) = New clsMovingAverage(readingsToAverage_)
         Next
@@ -84,7 +83,6 @@ Public Class clsLsDs2500
             ReadUnits()
             isPortAlive_ = True
         Catch ex As Exception
-            e = ex
             Try
                 queryType_ = clsLsDs2500.ENUM_QUERY_TYPE.none
                 TryClose()
@@ -93,7 +91,7 @@ Public Class clsLsDs2500
 
             End Try
             thisPort = Nothing
-            Throw e
+            Throw ex
         Finally
             ' The port is closed even after success; StartQuery reopens it through TryOpen.
             TryClose()
@@ -145,7 +143,7 @@ Public Class clsLsDs2500
                     FlushThisPort()
                     ReadUnits()
                     queryType_ = qType
-                    For i As UInt16 = 0 To 3
+                    For i As UInt16 = 0 To CHANNEL_COUNT - 1
                         w0Avg(i).Reset()
                         s0Avg(i).Reset()
                     Next
@@ -164,7 +162,7 @@ Public Class clsLsDs2500
                     dataPacket_.peak = -1000000
                     dataPacket_.low = 1000000
                     thisPort.Write("CT0" & vbCr)
-                    For i As UInt16 = 0 To 3
+                    For i As UInt16 = 0 To CHANNEL_COUNT - 1
                         w0Avg(i).Reset()
                         s0Avg(i).Reset()
                     Next
@@ -216,9 +214,9 @@ Public Class clsLsDs2500
                     data = sData.Split(delimiters, StringSplitOptions.RemoveEmptyEntries)
                     ' Only accepted if the line starts with a digit or "-digit", ends with a
                     ' digit, and splits into exactly four fields.
-                    If (sData Like "#*" OrElse sData Like "-#*") AndAlso sData Like "*#" AndAlso data.Length = 4 Then
+                    If (sData Like "#*" OrElse sData Like "-#*") AndAlso sData Like "*#" AndAlso data.Length = CHANNEL_COUNT Then
                         dataPacket_.timeStamp = Now
-                        For w = 0 To 3
+                        For w = 0 To CHANNEL_COUNT - 1
                             ' Only channels whose status is 1 are averaged and added to the total;
                             ' other channels report 0.
                             If portStatus_(w) = 1 Then
@@ -234,7 +232,7 @@ Public Class clsLsDs2500
 
                         ' Index 4 holds the sum of the active channels, which is why w is sized 0
                         ' to 4.
-                        dataPacket_.w(4) = w_total
+                        dataPacket_.w(CHANNEL_COUNT) = w_total
                         ' Peak and low start at -1000000 and 1000000, so the first accepted
                         ' reading replaces both.
                         dataPacket_.peak = Math.Max(dataPacket_.peak, w_total)
@@ -255,7 +253,7 @@ Public Class clsLsDs2500
                         Dim m As Match = Regex.Match(sData, "(\d)\D+(\d)\D+(\d)\D+(\d)")
 
                         If m.Success Then
-                            For w = 0 To 3
+                            For w = 0 To CHANNEL_COUNT - 1
                                 ' Group 0 is the whole match, so the channel groups start at 1.
                                 portStatus_(w) = m.Groups(w + 1).Value
                             Next
@@ -272,8 +270,8 @@ Public Class clsLsDs2500
                     thisPort.DiscardInBuffer()
                     data = sData.Split(delimiters, StringSplitOptions.RemoveEmptyEntries)
                     If sData Like "#*" OrElse sData Like "-#*" Then
-                        If sData Like "*#" AndAlso data.Length = 4 Then
-                            For w = 0 To 3
+                        If sData Like "*#" AndAlso data.Length = CHANNEL_COUNT Then
+                            For w = 0 To CHANNEL_COUNT - 1
                                 s0Avg(w).NewValue(Val(data(w)))
                                 dataPacket_.cc(w) = s0Avg(w).Average
                             Next
@@ -332,7 +330,6 @@ Public Class clsLsDs2500
     Protected Sub TryOpen()
         Dim sMsg As String = String.Empty
         Dim btn As Short
-        Dim e As Exception
         ' An open port is only flushed. If opening fails, the port is rebuilt and tried once more,
         ' then the user is asked to retry or cancel; cancel throws.
         If thisPort Is Nothing Then Exit Sub
@@ -341,7 +338,6 @@ Public Class clsLsDs2500
                 FlushThisPort()
                 Exit Sub
             Catch ex As Exception
-                e = ex
                 Try : thisPort.Dispose() : Catch : End Try
                 CreateThisPort()
             End Try
@@ -353,8 +349,7 @@ Public Class clsLsDs2500
                 thisPort.Open()
                 FlushThisPort()
             Catch ex1 As Exception
-                e = ex1
-                sMsg = e.Message
+                sMsg = ex1.Message
             End Try
             If thisPort.IsOpen Then Exit Sub
 
@@ -366,7 +361,6 @@ Public Class clsLsDs2500
                 FlushThisPort()
                 Exit Sub
             Catch ex2 As Exception
-                e = ex2
             End Try
 
             btn = MsgBox("Error opening " & _
@@ -397,16 +391,13 @@ Public Class clsLsDs2500
     End Sub
 
     Public Sub Dispose()
-        Dim e As Exception
-
         If thisPort Is Nothing Then Exit Sub
 
         Try
             queryType_ = clsLsDs2500.ENUM_QUERY_TYPE.none
             TryClose()
         Catch ex As Exception
-            e = ex
-            Throw e
+            Throw ex
         Finally
             ' The reference is dropped even when closing threw, so Dispose cannot be retried on
             ' this port.
@@ -424,7 +415,7 @@ Public Class clsLsDs2500
 
     Public Delegate Sub IndicatorUnitsChangedEventHandler(ByVal units As clsUnits.ENUM_UNITS)
     Public Event IndicatorUnitsChanged As IndicatorUnitsChangedEventHandler
-    Protected portStatus_() As UInt16 = New UInt16(3) {}
+    Protected portStatus_() As UInt16 = New UInt16(CHANNEL_COUNT - 1) {}
     Public dataPacket_ As STRUCT_DATA_PACKET
     Public Structure STRUCT_DATA_PACKET
         Public timeStamp As DateTime
