@@ -69,7 +69,6 @@ Friend Module AuxFunctions
         Dim arIEE754(32) As Int64
         Dim sIEE754 As String = ""
         Dim sHexIEE754 As String
-        Dim sHexIEEE754 As String
         Dim sign As Int16
         Dim exponent As Int64
         Dim exponentFIX As Int16
@@ -117,9 +116,7 @@ Friend Module AuxFunctions
         Next
         ' The exponent digits come first, so 10 encodes to 8220000000. Hex gives two digits only
         ' while exponentFIX is 16 to 255.
-        sHexIEEE754 = Hex(exponentFIX) & sHexIEE754
-
-        Return sHexIEEE754
+        Return Hex(exponentFIX) & sHexIEE754
 
     End Function
 
@@ -169,7 +166,7 @@ Friend Module AuxFunctions
         Dim exponentDecimal As Integer
         Dim realValuePlusMantissaToFloat As Double 'It gets a IEEE754 HEX (4 bytes = 8 HEX digits) into its FLOAT value
         Dim inputHexMinusExponent As String
-        Dim inputHexMinusExponentBinFirstByte As String
+        Dim inputHexMinusExponentBin As String
         Dim sign As Int16
 
         'First get exponent 
@@ -179,14 +176,14 @@ Friend Module AuxFunctions
         'Then, Get Decimal Value of INTEGER REAL VALUE + MANTISSA
 
         inputHexMinusExponent = inputHex.Substring(2)
-        inputHexMinusExponentBinFirstByte = String.Empty
+        inputHexMinusExponentBin = String.Empty
         For i As Byte = 0 To inputHexMinusExponent.Length - 1
-            inputHexMinusExponentBinFirstByte += HexToBin(inputHexMinusExponent.Substring(i, 1))
+            inputHexMinusExponentBin += HexToBin(inputHexMinusExponent.Substring(i, 1))
         Next
 
         'The first bit is the sign bit
-        If inputHexMinusExponentBinFirstByte.Substring(0, 1) = "1" Then
-            Mid(inputHexMinusExponentBinFirstByte, 1, 1) = "0"
+        If inputHexMinusExponentBin.Substring(0, 1) = "1" Then
+            Mid(inputHexMinusExponentBin, 1, 1) = "0"
             sign = -1
         Else
             sign = 1
@@ -194,8 +191,8 @@ Friend Module AuxFunctions
 
         'Not include the first bit (the sign)
         realValuePlusMantissaToFloat = 0
-        For i As Byte = 0 To inputHexMinusExponentBinFirstByte.Length - 1
-            If inputHexMinusExponentBinFirstByte.Substring(i, 1) = "1" Then
+        For i As Byte = 0 To inputHexMinusExponentBin.Length - 1
+            If inputHexMinusExponentBin.Substring(i, 1) = "1" Then
                 ' Bit 0 is 0 here in both branches, so only bits 1 onward add 2^-i. For 20000000
                 ' the sum is 0.25.
                 realValuePlusMantissaToFloat += 1 / (2 ^ i)
