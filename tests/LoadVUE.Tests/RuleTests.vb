@@ -1,7 +1,7 @@
 Imports System.IO
 
 ''' <summary>
-''' The rules that the jobs rest on: moving averages, units, curve fits and the ini file.
+''' The rules under the sensors and the program: moving averages, units, curve fits and the ini file.
 ''' </summary>
 Public Class RuleTests
     <Fact>
